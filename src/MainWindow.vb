@@ -289,7 +289,7 @@ Partial Public Class MainWindow
 
         CargarVariablesServicios()
         Dim Archivo As String
-        Archivo = AppDomain.CurrentDomain.BaseDirectory & "\wingenbo.xml"
+        Archivo = AppDomain.CurrentDomain.BaseDirectory & "\sincronizargen.xml"
         If System.IO.File.Exists(Archivo) Then
             Me.agregarlinea("Detecta Archivo")
             Dim xDoc As New XmlDocument

@@ -428,9 +428,9 @@ Partial Public Class MainWindow
         xdocSrc.WriteLine("<alritix>")
         xdocSrc.WriteLine("<Valores>")
 
-        xdocSrc.WriteLine("<ruta>" + txt_servidor.Text.Trim + "</ruta>")
-        xdocSrc.WriteLine("<pass>" + txt_password.Password.Trim + "</pass>")
-        xdocSrc.WriteLine("<base>" + txt_base.Text.Trim + "</base>")
+        xdocSrc.WriteLine("<ruta>" + Security.SecurityElement.Escape(txt_servidor.Text.Trim) + "</ruta>")
+        xdocSrc.WriteLine("<pass>" + Security.SecurityElement.Escape(txt_password.Password.Trim) + "</pass>")
+        xdocSrc.WriteLine("<base>" + Security.SecurityElement.Escape(txt_base.Text.Trim) + "</base>")
 
         xdocSrc.WriteLine("</Valores>")
         xdocSrc.WriteLine("</alritix>")
@@ -455,7 +455,7 @@ Partial Public Class MainWindow
         Timer2.Stop()
 
         sincronizadatosabajo()
-        sincronizacompras()
+        sincronizacomprasabajo()
 
     End Sub
     Private Sub Timer3_Tick(ByVal sender As Object, ByVal e As EventArgs)
@@ -631,6 +631,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub sincronizadatosabajo()
+        If BgBajar.IsBusy Then Exit Sub
         BgBajar.WorkerReportsProgress = True
         Semaforo(Semaforos.Bajada, True)
         BgBajar.RunWorkerAsync()
@@ -708,6 +709,7 @@ Partial Public Class MainWindow
                 If cantidadcompras > 0 Then
 
                     i = dataFac.Tables(0).Rows.Count
+                    Dim fallidos As Long = 0
 
                     For Each row As DataRow In dataFac.Tables(0).Rows()
                         strsql = "select * from " & tipoingreso & nombrelocal & " where idreal=" & row(0).ToString
@@ -726,7 +728,7 @@ Partial Public Class MainWindow
 
 
                                     Else
-                                        efectivo = CDbl(row("efectivo").ToString.Replace(".", ","))
+                                        efectivo = Val(row("efectivo").ToString)
 
                                     End If
 
@@ -784,7 +786,7 @@ Partial Public Class MainWindow
                                         descuento = 0
                                     Else
 
-                                        descuento = CDbl(row("descuento").ToString.Replace(".", ","))
+                                        descuento = Val(row("descuento").ToString)
                                     End If
 
                                     If row("anulada").ToString = "f" Then
@@ -799,7 +801,7 @@ Partial Public Class MainWindow
 
 
                                     Else
-                                        subiva12bruto = CDbl(row("sub12").ToString.Replace(".", ","))
+                                        subiva12bruto = Val(row("sub12").ToString)
 
                                     End If
 
@@ -809,7 +811,7 @@ Partial Public Class MainWindow
 
 
                                     Else
-                                        subiva0bruto = CDbl(row("sub0").ToString.Replace(".", ","))
+                                        subiva0bruto = Val(row("sub0").ToString)
 
                                     End If
 
@@ -827,19 +829,19 @@ Partial Public Class MainWindow
 
 
                                     Else
-                                        ivabruto = CDbl(row("iva").ToString.Replace(".", ","))
+                                        ivabruto = Val(row("iva").ToString)
 
                                     End If
 
                                     strsql = "insert into " & tipoingreso & nombrelocal & " (idreal,idcliente,fecha,total,subtotal,iva,prefactura,facturano,vuelto,efectivo,tarjetasi,bancosi,porcobrar,clienteshis,fechasolo,cortesia,cobradocor,descuento,anulada,subconiva,subsiniva,autorizacion) values(" & row("id").ToString & "," & row("idcliente").ToString & ",'" & ComillasSql(row("fecha").ToString) & "'," & row("total").ToString & "," & row("subtotal").ToString & "," & ivabruto.ToString.Replace(",", ".") & ",'" & ComillasSql(row("prefactura").ToString) & "'," & row("factura_no").ToString & "," & row("vuelto").ToString & "," & efectivo.ToString.Replace(",", ".") & "," & tarjetasi & "," & bancosi & "," & porcobrar & ",'" & ComillasSql(clientehistorial) & "','" & ComillasSql(row("fecha").ToString) & "',0,0," & descuento.ToString.Replace(",", ".") & "," & anulada & "," & subiva12bruto.ToString.Replace(",", ".") & "," & subiva0bruto.ToString.Replace(",", ".") & ",'" & ComillasSql(autorizacion.ToString.Replace(",", ".")) & "')"
                                 Case 3
 
-                                    If CDbl(row(3).ToString) >= 0 Then
-                                        sobrante = CDbl(row(3).ToString.Replace(".", ","))
+                                    If Val(row(3).ToString) >= 0 Then
+                                        sobrante = Val(row(3).ToString)
                                         faltante = 0
                                     Else
                                         sobrante = 0
-                                        faltante = CDbl(row(3).ToString.Replace(".", ",")) * (-1)
+                                        faltante = Val(row(3).ToString) * (-1)
 
                                     End If
                                     If Not row(2).ToString.Length = 0 Then
@@ -949,6 +951,7 @@ Partial Public Class MainWindow
                                 End If
                             Else
                                 respuesta = respuesta & 30 & "~Error en actualizar el registro con id: " & row(0).ToString & "|"
+                                fallidos += 1
 
                             End If
 
@@ -969,6 +972,8 @@ Partial Public Class MainWindow
 
 
                     End If
+                    ' Los registros que no se insertan no se confirman y vuelven en la siguiente consulta
+                    If fallidos = i Then Exit While
 
 
                 End If
@@ -1020,6 +1025,7 @@ siguiente:
 
 #Region "Compras"
     Private Sub sincronizacomprasabajo()
+        If BgCompras.IsBusy Then Exit Sub
         BgCompras.WorkerReportsProgress = True
         BgCompras.RunWorkerAsync()
     End Sub
@@ -1041,7 +1047,7 @@ siguiente:
 
 
         Dim con As New Cls_Conexion
-        ' si no hay mas compras a traer se detiene
+        ' si no hay mas compras a traer, o ninguna se pudo insertar y confirmar, se detiene
 
 
         While (cantidadcompras <> 0)
@@ -1052,17 +1058,18 @@ siguiente:
             cantidadcompras = dsca.Tables.Count
 
             If cantidadcompras > 0 Then
+                Dim insertadas As Integer = 0
                 For Each row As DataRow In dsca.Tables(0).Rows()
-                    subtotal = CDbl(row("subconivabruto").ToString.Replace(".", ","))
-                    subtotalsiniva = CDbl(row("subsinivabruto").ToString.Replace(".", ","))
-                    descuento = CDbl(row("descuentoiva").ToString.Replace(".", ","))
-                    descuentosi = CDbl(row("descuentosiniva").ToString.Replace(".", ","))
+                    subtotal = Val(row("subconivabruto").ToString)
+                    subtotalsiniva = Val(row("subsinivabruto").ToString)
+                    descuento = Val(row("descuentoiva").ToString)
+                    descuentosi = Val(row("descuentosiniva").ToString)
                     idreal = row("id").ToString
 
                     strsql = "insert into compras (fecha,subtotal,subsiniva,iva,ice,impverde,descuento,descuentosiniva,total,idproveedor,idreal,serie,facturanum,autorizacion,caduca,comprobante,fechavencimiento) values ('" & ComillasSql(row("fecha").ToString) & "'," & subtotal.ToString.Replace(",", ".") & "," & subtotalsiniva.ToString.Replace(",", ".") & "," & row("iva").ToString.Replace(",", ".") & "," & row("ice").ToString & "," & row("verde").ToString & "," & descuento.ToString.Replace(",", ".") & "," & descuentosi.ToString.Replace(",", ".") & "," & row("total").ToString & "," & row("idproveedor").ToString & "," & idreal & ",'" & ComillasSql(row("serie").ToString) & "','" & ComillasSql(row("nodocumento").ToString) & "','" & ComillasSql(row("autorizacion").ToString) & "','" & ComillasSql(row("fechacaduca").ToString) & "'," & row("idtipodocumento").ToString & ",'" & ComillasSql(row("fechavencimiento").ToString) & "');"
 
                     If con.Retornaboolean(strsql) Then
-
+                        insertadas += 1
                         miselect = "select max(id) as id from compras"
 
                         Dim tbl As DataSet = con.Dsacces(miselect, "retornaid")
@@ -1078,10 +1085,10 @@ siguiente:
                                         esiva = False
 
                                     End If
-                                    Dim preciounidad As Double = CDbl(rowed("preciounidad").ToString.Replace(".", ",")) * CDbl(rowed("convertir").ToString.Replace(".", ","))
+                                    Dim preciounidad As Double = Val(rowed("preciounidad").ToString) * Val(rowed("convertir").ToString)
                                     Dim cantidad As Double = 0.0
 
-                                    cantidad = CDbl(rowed("cantidad").ToString.Replace(".", ",")) / CDbl(rowed("convertir").ToString.Replace(".", ","))
+                                    cantidad = Val(rowed("cantidad").ToString) / Val(rowed("convertir").ToString)
 
 
                                     strsql2 = "insert into detallecompras (idcompras,idproducto,cantidad,preciopaquete,coniva) values (" & idreal & "," & rowed("idformulado").ToString & "," & cantidad.ToString.Replace(",", ".") & "," & preciounidad.ToString.Replace(",", ".") & "," & esiva & ");"
@@ -1096,6 +1103,7 @@ siguiente:
 
                     End If
                 Next
+                If insertadas = 0 Then Exit While
             End If
 
         End While

@@ -46,7 +46,7 @@ Public Class Cls_Conexion
 
     Function Dsacces(ByVal SQL As String, ByVal tabla As String) As DataSet
         Dim DsEmp As New DataSet
-        Dim connection As OleDb.OleDbConnection
+        Dim connection As OleDb.OleDbConnection = Nothing
         Dim DataAdappt As OleDb.OleDbDataAdapter
         Dim BDD As New Cls_Conexion()
 
@@ -59,6 +59,7 @@ Public Class Cls_Conexion
             connection.Close()
             Return DsEmp
         Catch ex As Exception
+            If connection IsNot Nothing Then connection.Close()
             Return Nothing
         End Try
     End Function

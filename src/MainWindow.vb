@@ -34,8 +34,8 @@ Partial Public Class MainWindow
 
     Dim con As New CadenaConexionPostgres
 
-    Dim Timer2 As New C1.Util.Timer
-    Dim Timer3 As New C1.Util.Timer
+    Dim Timer2 As New DispatcherTimer
+    Dim Timer3 As New DispatcherTimer
     Dim soloprimerlocal As Integer = 0
     Dim primerlocal As String = ""
 

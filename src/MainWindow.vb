@@ -9,14 +9,11 @@ Imports System.IO
 Imports System.Windows.Documents
 Imports System.Security.AccessControl
 Imports Xceed.Zip
-Imports Xceed.FileSystem
 Imports Xceed.Ftp
 Imports System.Net
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
-Imports Variables.COMMON
-Imports Variables.ADO
 Imports Variables
 
 Partial Public Class MainWindow

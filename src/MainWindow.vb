@@ -277,7 +277,7 @@ Partial Public Class MainWindow
         Me.log_bajada.Document = Me.myFlowDocBajar
 
 
-        Me.agregarlinea("Inicia el Sistema", 50)
+        Me.agregarlinea("Inicia el Sistema", EstadoSubida.d_Correcto)
 
         Me.agregarlineaBajada("Inicia el Sistema", EstadoSubida.d_Correcto)
         Dim SearchString As String = ""
@@ -317,7 +317,7 @@ Partial Public Class MainWindow
             minuto = 0
             minutox = 0
         Else
-            Me.agregarlinea("No detecta Sincronizargen", 30)
+            Me.agregarlinea("No detecta Sincronizargen", EstadoSubida.c_Problema)
             lbl_mensajes.Content = "Por favor asignar la ruta de la base de datos"
             txt_base.Text = "Ingresar la base de datos"
             btn_sincronizar.IsEnabled = False
@@ -472,7 +472,7 @@ Partial Public Class MainWindow
 
     End Sub
     Private Sub BgSubir_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BgSubir.RunWorkerCompleted
-        Semaforo(0, False)
+        Semaforo(Semaforos.Subida, False)
         Me.minuto = 0
         Me.minutox = 0
         Timer2.Start()
@@ -494,27 +494,27 @@ Partial Public Class MainWindow
         End If
 
         par = New Documents.Paragraph(New Documents.Run(lineas.ToString + ":" + Date.Now.ToString & ": " & nuevalinea & "|" & Estado))
-        If Estado = 0 Then
+        If Estado = EstadoSubida.a_Incio Then
             par.Foreground = Brushes.Black
             par.Background = Brushes.White
-        ElseIf Estado = 20 Then
+        ElseIf Estado = EstadoSubida.b_IniciaProceso Then
             par.Foreground = Brushes.Black
             par.Background = Brushes.White
-        ElseIf Estado = 30 Then
+        ElseIf Estado = EstadoSubida.c_Problema Then
             par.Foreground = Brushes.Red
             par.Background = Brushes.White
 
-        ElseIf Estado = 50 Then
+        ElseIf Estado = EstadoSubida.d_Correcto Then
             par.Foreground = Brushes.DarkGreen
             par.Background = Brushes.White
-        ElseIf Estado = 60 Then
+        ElseIf Estado = EstadoSubida.e_TerminaProceso Then
             par.Foreground = Brushes.Black
             par.Background = Brushes.White
 
-        ElseIf Estado = 100 Then
+        ElseIf Estado = EstadoSubida.f_Fin Then
             par.Foreground = Brushes.Black
             par.Background = Brushes.White
-        ElseIf Estado = 35 Then
+        ElseIf Estado = EstadoSubida.g_critico Then
             par.Foreground = Brushes.White
             par.Background = Brushes.Red
 
@@ -537,7 +537,7 @@ Partial Public Class MainWindow
         Dim idlocal As String = ""
 
 
-        BgBajar.ReportProgress(0, "Inicia Sincronizacion Local")
+        BgBajar.ReportProgress(EstadoSubida.a_Incio, "Inicia Sincronizacion Local")
         Dim apiret As String = ConectarrstrPrimeravezEmp("/apiConfiguracion.php?id=10&idempresa=" & NombreBase)
         Dim data As DataSet = jsonadataset(apiret)
         soloprimerlocal = 0
@@ -554,20 +554,20 @@ Partial Public Class MainWindow
                     Dim nombretabla As Integer = 0
 
                     For nombretabla = 0 To 3
-                        BgBajar.ReportProgress(20, "Inicia Sincronizacion Local:" & row("local").ToString & " Tabla:" & nombretabla)
+                        BgBajar.ReportProgress(EstadoSubida.b_IniciaProceso, "Inicia Sincronizacion Local:" & row("local").ToString & " Tabla:" & nombretabla)
                         Dim resultado As String = sincronizatablaabajo(nombretabla, row("local").ToString, row("id").ToString)
                         If resultado.Count > 0 Then
                             resultado = resultado.Substring(0, resultado.Length - 1)
-                            BgBajar.ReportProgress(30, resultado)
+                            BgBajar.ReportProgress(EstadoSubida.c_Problema, resultado)
                         End If
 
-                        BgBajar.ReportProgress(60, "Finaliza Sincronizacion tabla Local:" & row("local").ToString)
+                        BgBajar.ReportProgress(EstadoSubida.e_TerminaProceso, "Finaliza Sincronizacion tabla Local:" & row("local").ToString)
                     Next
 
                 Next
             End If
         End If
-        BgBajar.ReportProgress(100, "Fin Sincronizacion Local")
+        BgBajar.ReportProgress(EstadoSubida.f_Fin, "Fin Sincronizacion Local")
 
     End Sub
     Private Sub BgBajar_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles BgBajar.ProgressChanged
@@ -577,7 +577,7 @@ Partial Public Class MainWindow
     End Sub
     Private Sub BgBajar_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BgBajar.RunWorkerCompleted
 
-        Semaforo(1, False)
+        Semaforo(Semaforos.Bajada, False)
 
         Timer2.Start()
 
@@ -939,7 +939,7 @@ Partial Public Class MainWindow
                                                 End If
 
                                             End If
-                                            respuesta = respuesta & 50 & "~Registo actualizado Correctamente" & "|"
+                                            respuesta = respuesta & EstadoSubida.d_Correcto & "~Registo actualizado Correctamente" & "|"
                                             Dim rsha As String = ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & rowr(0).ToString & "&idreal=" & row(0).ToString & "&id=" & a + 100000)
 
                                         Next
@@ -947,7 +947,7 @@ Partial Public Class MainWindow
 
                                 End If
                             Else
-                                respuesta = respuesta & 30 & "~Error en actualizar el registro con id: " & row(0).ToString & "|"
+                                respuesta = respuesta & EstadoSubida.c_Problema & "~Error en actualizar el registro con id: " & row(0).ToString & "|"
                                 fallidos += 1
 
                             End If
@@ -1003,7 +1003,7 @@ siguiente:
         Catch ex As Exception
             Dim mierror As String = ""
             mierror = ex.Message
-            respuesta = respuesta & 35 & "~Error:Tablas:" & tipoingreso & " " & nombrelocal & ":" & mierror & "|"
+            respuesta = respuesta & EstadoSubida.g_critico & "~Error:Tablas:" & tipoingreso & " " & nombrelocal & ":" & mierror & "|"
 
         Finally
 
@@ -1108,10 +1108,10 @@ siguiente:
     End Sub
 
     Private Sub BgCompras_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BgCompras.DoWork
-        BgCompras.ReportProgress(0, "Inicia  la Sincronizacion de compras")
+        BgCompras.ReportProgress(EstadoSubida.a_Incio, "Inicia  la Sincronizacion de compras")
 
         sincronizacompras()
-        BgCompras.ReportProgress(100, "Fin de la Sincronizacion de compras")
+        BgCompras.ReportProgress(EstadoSubida.f_Fin, "Fin de la Sincronizacion de compras")
     End Sub
     Private Sub BgCompras_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles BgCompras.ProgressChanged
         Dim A As String = Convert.ToString(e.UserState)
@@ -1121,7 +1121,7 @@ siguiente:
     End Sub
     Private Sub BgCompras_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BgCompras.RunWorkerCompleted
 
-        Semaforo(4, False)
+        Semaforo(Semaforos.Compras, False)
         Timer2.Start()
 
     End Sub

@@ -116,8 +116,6 @@ Partial Public Class MainWindow
         Dim str1 As String = Nothing
         str1 = "http://" + link1.Trim + varia
         Dim req1 As System.Net.WebRequest = System.Net.WebRequest.Create(str1)
-        Dim array() As String
-        array = varia.Split(New String() {"||"}, StringSplitOptions.RemoveEmptyEntries)
 
         Dim resp1 As System.Net.WebResponse = req1.GetResponse()
 
@@ -138,8 +136,6 @@ Partial Public Class MainWindow
         Dim str1 As String = ""
         str1 = "http://" + link1.Trim + varia
         Dim req1 As System.Net.WebRequest = System.Net.WebRequest.Create(str1)
-        Dim array() As String
-        array = varia.Split(New String() {"||"}, StringSplitOptions.RemoveEmptyEntries)
 
         Dim resp1 As System.Net.WebResponse = req1.GetResponse()
 
@@ -161,8 +157,6 @@ Partial Public Class MainWindow
         Dim str1 As String = Nothing
         str1 = "http://" + link1.Trim + varia
         Dim req1 As System.Net.WebRequest = System.Net.WebRequest.Create(str1)
-        Dim array() As String
-        array = varia.Split(New String() {"||"}, StringSplitOptions.RemoveEmptyEntries)
 
         Dim resp1 As System.Net.WebResponse = req1.GetResponse()
 
@@ -231,26 +225,20 @@ Partial Public Class MainWindow
     Public Sub cargawingenser()
 
         Try
-            Dim linea As Integer
-            linea = 10
             Dim xmDocLoad As New System.Xml.XmlDocument
             xmDocLoad.XmlResolver = Nothing
             ' Be sure to fully qualified path.
             Dim Archivo As String
 
-            linea = 20
             Archivo = AppDomain.CurrentDomain.BaseDirectory & "wingenser.xml"
             If System.IO.File.Exists(Archivo) Then
 
-                linea = 30
                 xmDocLoad.Load(Archivo)
-                linea = 40
 
                 Dim nvariable As System.Xml.XmlNode = xmDocLoad.SelectSingleNode("/alritix/Valores/ruta")
-                linea = 50
-                IPServer = nvariable.InnerText.ToString
-                link1 = nvariable.InnerText.ToString
-                Me.Title = "Sincronizador Alritix 3.0 -" & link1.ToString
+                IPServer = nvariable.InnerText
+                link1 = nvariable.InnerText
+                Me.Title = "Sincronizador Alritix 3.0 -" & link1
             End If
         Catch Eex As Exception
         End Try
@@ -280,9 +268,6 @@ Partial Public Class MainWindow
         Me.agregarlinea("Inicia el Sistema", EstadoSubida.d_Correcto)
 
         Me.agregarlineaBajada("Inicia el Sistema", EstadoSubida.d_Correcto)
-        Dim SearchString As String = ""
-        Dim count As Long = 0
-        Dim serverName As String = ""
 
         CargarVariablesServicios()
         Dim Archivo As String
@@ -294,22 +279,22 @@ Partial Public Class MainWindow
             xDoc.Load(Archivo)
 
             Dim xenv As System.Xml.XmlNode = xDoc.SelectSingleNode("/alritix/Valores/ruta")
-            txt_servidor.Text = xenv.InnerText.ToString
+            txt_servidor.Text = xenv.InnerText
 
 
-            con.HostPostgres = xenv.InnerText.ToString
+            con.HostPostgres = xenv.InnerText
 
 
             txt_password.Password = con.PassPostgres
 
-            cadenapri.DataBaseAcces = xenv.InnerText.ToString
+            cadenapri.DataBaseAcces = xenv.InnerText
 
             xenv = xDoc.SelectSingleNode("/alritix/Valores/base")
 
-            txt_base.Text = "Número de base centralizada: " & xenv.InnerText.ToString
-            NombreBase = xenv.InnerText.ToString
+            txt_base.Text = "Número de base centralizada: " & xenv.InnerText
+            NombreBase = xenv.InnerText
 
-            con.DataBasePostgres = xenv.InnerText.ToString
+            con.DataBasePostgres = xenv.InnerText
 
             cadenapri.cargacadenaacces()
             cargawingenser()
@@ -329,7 +314,6 @@ Partial Public Class MainWindow
 
     Private Sub CargarVariablesServicios()
 
-        Dim varl As String
         ' Be sure to fully qualified path.
         Dim Archivo As String
         Archivo = AppDomain.CurrentDomain.BaseDirectory & "servicio.xml"
@@ -339,8 +323,7 @@ Partial Public Class MainWindow
             xDoc.Load(Archivo)
 
             Dim xenv As System.Xml.XmlNode = xDoc.SelectSingleNode("/alritix/Valores/p")
-            varl = xenv.InnerText.ToString
-            con.PassPostgres = varl
+            con.PassPostgres = xenv.InnerText
 
 
         Else
@@ -533,8 +516,6 @@ Partial Public Class MainWindow
 #Region "métodosdebajada"
     Private Sub BgBajar_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BgBajar.DoWork
 
-        Dim con As New Cls_Conexion
-        Dim idlocal As String = ""
 
 
         BgBajar.ReportProgress(EstadoSubida.a_Incio, "Inicia Sincronizacion Local")
@@ -556,7 +537,7 @@ Partial Public Class MainWindow
                     For nombretabla = 0 To 3
                         BgBajar.ReportProgress(EstadoSubida.b_IniciaProceso, "Inicia Sincronizacion Local:" & row("local").ToString & " Tabla:" & nombretabla)
                         Dim resultado As String = sincronizatablaabajo(nombretabla, row("local").ToString, row("id").ToString)
-                        If resultado.Count > 0 Then
+                        If resultado.Length > 0 Then
                             resultado = resultado.Substring(0, resultado.Length - 1)
                             BgBajar.ReportProgress(EstadoSubida.c_Problema, resultado)
                         End If
@@ -675,7 +656,7 @@ Partial Public Class MainWindow
         Dim cheque As String = ""
         Dim selecanula As String = ""
         Dim contineidclientes As Boolean = False
-        Dim sinhorasalida As String = ""
+        Dim sinhorasalida As Boolean = False
 
         Try
 
@@ -830,7 +811,7 @@ Partial Public Class MainWindow
 
                                     End If
 
-                                    strsql = "insert into " & tipoingreso & nombrelocal & " (idreal,idcliente,fecha,total,subtotal,iva,prefactura,facturano,vuelto,efectivo,tarjetasi,bancosi,porcobrar,clienteshis,fechasolo,cortesia,cobradocor,descuento,anulada,subconiva,subsiniva,autorizacion) values(" & row("id").ToString & "," & row("idcliente").ToString & ",'" & ComillasSql(row("fecha").ToString) & "'," & row("total").ToString & "," & row("subtotal").ToString & "," & ivabruto.ToString.Replace(",", ".") & ",'" & ComillasSql(row("prefactura").ToString) & "'," & row("factura_no").ToString & "," & row("vuelto").ToString & "," & efectivo.ToString.Replace(",", ".") & "," & tarjetasi & "," & bancosi & "," & porcobrar & ",'" & ComillasSql(clientehistorial) & "','" & ComillasSql(row("fecha").ToString) & "',0,0," & descuento.ToString.Replace(",", ".") & "," & anulada & "," & subiva12bruto.ToString.Replace(",", ".") & "," & subiva0bruto.ToString.Replace(",", ".") & ",'" & ComillasSql(autorizacion.ToString.Replace(",", ".")) & "')"
+                                    strsql = "insert into " & tipoingreso & nombrelocal & " (idreal,idcliente,fecha,total,subtotal,iva,prefactura,facturano,vuelto,efectivo,tarjetasi,bancosi,porcobrar,clienteshis,fechasolo,cortesia,cobradocor,descuento,anulada,subconiva,subsiniva,autorizacion) values(" & row("id").ToString & "," & row("idcliente").ToString & ",'" & ComillasSql(row("fecha").ToString) & "'," & row("total").ToString & "," & row("subtotal").ToString & "," & ivabruto.ToString.Replace(",", ".") & ",'" & ComillasSql(row("prefactura").ToString) & "'," & row("factura_no").ToString & "," & row("vuelto").ToString & "," & efectivo.ToString.Replace(",", ".") & "," & tarjetasi & "," & bancosi & "," & porcobrar & ",'" & ComillasSql(clientehistorial) & "','" & ComillasSql(row("fecha").ToString) & "',0,0," & descuento.ToString.Replace(",", ".") & "," & anulada & "," & subiva12bruto.ToString.Replace(",", ".") & "," & subiva0bruto.ToString.Replace(",", ".") & ",'" & ComillasSql(autorizacion.Replace(",", ".")) & "')"
                                 Case 3
 
                                     If Val(row(3).ToString) >= 0 Then
@@ -842,12 +823,11 @@ Partial Public Class MainWindow
 
                                     End If
                                     If Not row(2).ToString.Length = 0 Then
-                                        sinhorasalida = row(2).ToString
                                         sinhorasalida = False
                                     Else
                                         sinhorasalida = True
                                     End If
-                                    If CBool(sinhorasalida) = True Then
+                                    If sinhorasalida = True Then
 
 
                                         strsql = "insert into " & tipoingreso & nombrelocal & " (idreal,horaingreso,sobrante,faltante) values(" & row(0).ToString & ",'" & ComillasSql(row(1).ToString) & "'," & sobrante.ToString.Replace(",", ".") & "," & faltante.ToString.Replace(",", ".") & ")"
@@ -940,7 +920,7 @@ Partial Public Class MainWindow
 
                                             End If
                                             respuesta = respuesta & EstadoSubida.d_Correcto & "~Registo actualizado Correctamente" & "|"
-                                            Dim rsha As String = ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & rowr(0).ToString & "&idreal=" & row(0).ToString & "&id=" & a + 100000)
+                                            ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & rowr(0).ToString & "&idreal=" & row(0).ToString & "&id=" & a + 100000)
 
                                         Next
                                     End If
@@ -957,7 +937,7 @@ Partial Public Class MainWindow
                                 b += 1
                             End If
                             For Each filare As DataRow In rn.Tables(0).Rows
-                                Dim rsh As String = ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & filare(0).ToString & "&idreal=" & row(0).ToString & "&id=" & a + 100000)
+                                ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & filare(0).ToString & "&idreal=" & row(0).ToString & "&id=" & a + 100000)
 
 
                             Next
@@ -965,7 +945,7 @@ Partial Public Class MainWindow
                         End If
                     Next
                     If tipoingreso = "clientes" Then
-                        Dim rj As String = ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&idreal=" & listaclientes & "&id=" & a + 100000)
+                        ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&idreal=" & listaclientes & "&id=" & a + 100000)
 
 
                     End If
@@ -1001,9 +981,7 @@ siguiente:
 
 
         Catch ex As Exception
-            Dim mierror As String = ""
-            mierror = ex.Message
-            respuesta = respuesta & EstadoSubida.g_critico & "~Error:Tablas:" & tipoingreso & " " & nombrelocal & ":" & mierror & "|"
+            respuesta = respuesta & EstadoSubida.g_critico & "~Error:Tablas:" & tipoingreso & " " & nombrelocal & ":" & ex.Message & "|"
 
         Finally
 
@@ -1035,7 +1013,6 @@ siguiente:
         Dim cantidadcompras As Integer = -1
 
         Dim idreal As String = ""
-        Dim miresp As String = ""
         Dim subtotal As Double = 0.0
         Dim subtotalsiniva As Double = 0.0
         Dim descuento As Double = 0.0
@@ -1095,7 +1072,7 @@ siguiente:
 
                             Next
                             ' Enviar api compras
-                            miresp = ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & idreal & "&idreal=" & row("id").ToString & "&id=" & 100019)
+                            ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & idreal & "&idreal=" & row("id").ToString & "&id=" & 100019)
                         End If
 
                     End If

@@ -622,7 +622,7 @@ Partial Public Class MainWindow
 
         Dim b As Long = 0
 
-        Dim a As Long = 0
+        Dim idapi As Long = 0
         Dim strsql As String = ""
         Dim strsql2 As String = ""
         Dim tarje As String = ""
@@ -639,10 +639,10 @@ Partial Public Class MainWindow
         Dim bancosi As Boolean = False
         Dim anulada As Boolean = False
         Dim clientehistorial As String = ""
-        Dim untotal As String = ""
+        Dim valorcheque As String = ""
         Dim listaclientes As String = ""
-        Dim iceasumar As String = ""
-        Dim formulados As String = ""
+        Dim valortarjeta As String = ""
+        Dim nombretarjeta As String = ""
         Dim subiva12bruto As Double = 0.0
         Dim subiva0bruto As Double = 0.0
         Dim ivabruto As Double = 0.0
@@ -651,7 +651,7 @@ Partial Public Class MainWindow
         Dim idrealformulado As Long = 0
         Dim conx As New Cls_Conexion
 
-        Dim cantidadcompras As Integer = -1
+        Dim cantidadtablas As Integer = -1
 
         Dim cheque As String = ""
         Dim selecanula As String = ""
@@ -660,7 +660,7 @@ Partial Public Class MainWindow
 
         Try
 
-            a = 12 + nombretabla
+            idapi = 12 + nombretabla
             Select Case nombretabla
 
                 Case 0
@@ -676,15 +676,15 @@ Partial Public Class MainWindow
             If soloprimerlocal > 1 And (nombretabla = 0 Or nombretabla = 1) Then
                 GoTo siguiente
             End If
-            While cantidadcompras <> 0
+            While cantidadtablas <> 0
                 listaclientes = ""
                 b = 0
-                Dim re As String = Me.ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&local=" & idlocal & "&id=" & a)
+                Dim re As String = Me.ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&local=" & idlocal & "&id=" & idapi)
 
 
                 Dim dataFac As DataSet = jsonadataset(re)
-                cantidadcompras = dataFac.Tables.Count
-                If cantidadcompras > 0 Then
+                cantidadtablas = dataFac.Tables.Count
+                If cantidadtablas > 0 Then
 
                     i = dataFac.Tables(0).Rows.Count
                     Dim fallidos As Long = 0
@@ -712,26 +712,26 @@ Partial Public Class MainWindow
 
                                     If row("tarjetasi").ToString.Length = 0 Then
                                         tarjetasi = False
-                                        iceasumar = "0"
+                                        valortarjeta = "0"
 
                                     Else
                                         tarjetasi = True
                                         Dim par() As String = row("tarjetasi").ToString.Split("|"c)
-                                        iceasumar = par(0)
+                                        valortarjeta = par(0)
 
-                                        Dim misvalores As String = par(1)
-                                        If misvalores = "1" Then
-                                            formulados = "Visa"
-                                        ElseIf misvalores = "2" Then
-                                            formulados = "Dinners"
-                                        ElseIf misvalores = "3" Then
-                                            formulados = "AmEx"
-                                        ElseIf misvalores = "4" Then
-                                            formulados = "MCard"
-                                        ElseIf misvalores = "5" Then
-                                            formulados = "Discover"
-                                        ElseIf misvalores = "7" Then
-                                            formulados = "Otra"
+                                        Dim codigotarjeta As String = par(1)
+                                        If codigotarjeta = "1" Then
+                                            nombretarjeta = "Visa"
+                                        ElseIf codigotarjeta = "2" Then
+                                            nombretarjeta = "Dinners"
+                                        ElseIf codigotarjeta = "3" Then
+                                            nombretarjeta = "AmEx"
+                                        ElseIf codigotarjeta = "4" Then
+                                            nombretarjeta = "MCard"
+                                        ElseIf codigotarjeta = "5" Then
+                                            nombretarjeta = "Discover"
+                                        ElseIf codigotarjeta = "7" Then
+                                            nombretarjeta = "Otra"
 
 
                                         End If
@@ -740,11 +740,11 @@ Partial Public Class MainWindow
                                     End If
                                     If row("bancosi").ToString.Length = 0 Then
                                         bancosi = False
-                                        untotal = "0"
+                                        valorcheque = "0"
 
                                     Else
                                         bancosi = True
-                                        untotal = row("bancosi").ToString
+                                        valorcheque = row("bancosi").ToString
                                     End If
                                     If row("porcobrar").ToString.Length = 0 Then
                                         porcobrar = "0"
@@ -900,7 +900,7 @@ Partial Public Class MainWindow
                                                 'Si es con tarjeta
                                                 If tarjetasi = True Then
 
-                                                    tarje = "insert into tarjetas" & nombrelocal & " (tarjeta,valor,idfactura) values ('" & formulados & "'," & iceasumar & "," & rowr(0).ToString & ");"
+                                                    tarje = "insert into tarjetas" & nombrelocal & " (tarjeta,valor,idfactura) values ('" & nombretarjeta & "'," & valortarjeta & "," & rowr(0).ToString & ");"
                                                     If conx.Retornaboolean(tarje) Then
 
 
@@ -909,7 +909,7 @@ Partial Public Class MainWindow
                                                 If bancosi = True Then
 
 
-                                                    cheque = "insert into cheques" & nombrelocal & " (banco,valor,idfactura) values ('Pichincha'," & untotal & "," & rowr(0).ToString & ");"
+                                                    cheque = "insert into cheques" & nombrelocal & " (banco,valor,idfactura) values ('Pichincha'," & valorcheque & "," & rowr(0).ToString & ");"
                                                     If conx.Retornaboolean(cheque) Then
 
 
@@ -920,7 +920,7 @@ Partial Public Class MainWindow
 
                                             End If
                                             respuesta = respuesta & EstadoSubida.d_Correcto & "~Registo actualizado Correctamente" & "|"
-                                            ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & rowr(0).ToString & "&idreal=" & row(0).ToString & "&id=" & a + 100000)
+                                            ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & rowr(0).ToString & "&idreal=" & row(0).ToString & "&id=" & idapi + 100000)
 
                                         Next
                                     End If
@@ -937,7 +937,7 @@ Partial Public Class MainWindow
                                 b += 1
                             End If
                             For Each filare As DataRow In rn.Tables(0).Rows
-                                ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & filare(0).ToString & "&idreal=" & row(0).ToString & "&id=" & a + 100000)
+                                ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&miid=" & filare(0).ToString & "&idreal=" & row(0).ToString & "&id=" & idapi + 100000)
 
 
                             Next
@@ -945,7 +945,7 @@ Partial Public Class MainWindow
                         End If
                     Next
                     If tipoingreso = "clientes" Then
-                        ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&idreal=" & listaclientes & "&id=" & a + 100000)
+                        ConectarrstrPrimeravezEmp("/apiConfiguracion.php?idempresa=" & NombreBase & "&idreal=" & listaclientes & "&id=" & idapi + 100000)
 
 
                     End If
